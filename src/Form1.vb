@@ -47,7 +47,7 @@ Public Class Form1
         '
         ' Check to see if we can get data in DIB format
         '
-        If Clipboard.GetDataObject().GetDataPresent(DataFormats.Dib) Then
+        If Clipboard.ContainsData(DataFormats.Dib) Then
 
             IQADemo.Clipbrd.OpenClipboard(0)
 
