@@ -67,6 +67,13 @@ Public Class Form1
             ' open.
             IQADemo.Clipbrd.CloseClipboard()
 
+            ' A nonzero result is an error: the engine has no measures to show.
+            If i <> 0 Then
+                MessageBox.Show("Unable to assess DIB from clipboard, error " + CStr(i))
+                IQADemo.IQADemo.IQA_Done(IQASession)
+                Exit Sub
+            End If
+
             '
             ' Get measures, first to get identifiers, then to get values. Current measures are
             ' identifiers 1 - 11. Flags are 1 - 16

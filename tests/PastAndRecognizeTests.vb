@@ -44,20 +44,25 @@ Public Class PastAndRecognizeTests
         Return dib.ToArray()
     End Function
 
-    <Fact>
-    Public Sub ShowsFlagsAndMeasuresOfTheDibOnTheClipboard()
+    ' Puts a packed DIB on the clipboard with xclip, under the target Windows Forms reads as a DIB.
+    Private Shared Sub PutDibOnClipboard(dib As Byte())
         Dim file As String = IO.Path.GetTempFileName()
-        IO.File.WriteAllBytes(file, StreakedDib())
+        IO.File.WriteAllBytes(file, dib)
         Process.Start("xclip", "-selection clipboard -t PIXMAP -i " + file).WaitForExit()
         Dim waited As Integer = 0
         While Not Clipboard.ContainsData(DataFormats.Dib) And waited < 5000
             Threading.Thread.Sleep(100)
             waited += 100
         End While
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
+    Public Sub ShowsFlagsAndMeasuresOfTheDibOnTheClipboard()
+        PutDibOnClipboard(StreakedDib())
 
         Dim message As String = ClickAndReadMessage()
 
-        IO.File.Delete(file)
         Assert.Contains("*** FLAGS ***", message)
         Assert.Contains("Horizontal streaks = 1" + Chr(13), message)
         Assert.Contains("*** MEASURES ***", message)
@@ -65,6 +70,15 @@ Public Class PastAndRecognizeTests
         Assert.Contains("Dark row bands = 2" + Chr(13) + "Dark row band 1 first row = 50" + Chr(13), message)
         Assert.Contains("Dark row band 2 first row = 150" + Chr(13), message)
         Assert.Contains("Dark row band 2 dark pixels per thousand = 1000" + Chr(13) + "Dark column bands = 0" + Chr(13), message)
+    End Sub
+
+    <Fact>
+    Public Sub SaysSoWhenTheEngineCannotAssessTheDib()
+        Dim dib As Byte() = StreakedDib()
+        dib(14) = 16 ' 16 bits per pixel, which the engine does not read
+        PutDibOnClipboard(dib)
+
+        Assert.Equal("Unable to assess DIB from clipboard, error -1", ClickAndReadMessage())
     End Sub
 
     <Fact>
