@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Clicks "Past and Recognize!" on Form1 and reads the message it shows, with a DIB on the
-''' clipboard and without one. Both tests share the clipboard, so they stay in one class.
+''' clipboard, with one the engine cannot read and without one. The tests share the clipboard, so
+''' they stay in one class.
 ''' </summary>
 Public Class PastAndRecognizeTests
 
