@@ -83,16 +83,16 @@ Public Class Form1
             '
             strFlag = strFlag + "*** FLAGS *** " + Chr(13)
             For j = 1 To 16 ' check all 16 pairs (1...16) finished
-                IQADemo.IQADemo.IQA_GetMeasureName(IQASession, (j), 0, strRecord)
-                intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, (j), 0)
+                IQADemo.IQADemo.IQA_GetMeasureName(IQASession, j, 0, strRecord)
+                intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, j, 0)
                 strFlag = strFlag + strRecord.ToString() + " = " + CStr(intValue) + Chr(13)
             Next j
 
             strFlag = strFlag + Chr(13) + "*** MEASURES ***" + Chr(13)
 
             For j = 100 To 100 + 40 - 1 ' check all measures (100...139) finished
-                IQADemo.IQADemo.IQA_GetMeasureName(IQASession, (j), 0, strRecord)
-                intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, (j), 0)
+                IQADemo.IQADemo.IQA_GetMeasureName(IQASession, j, 0, strRecord)
+                intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, j, 0)
                 strFlag = strFlag + strRecord.ToString() + " = " + CStr(intValue) + Chr(13)
                 ' For these four ids the value is a count. The four ids after each one are read
                 ' once per index, from 0 to count - 1. For example, a count of 3 at 114 reads 115
@@ -101,17 +101,17 @@ Public Class Form1
                     ' The upper bound is fixed when the loop starts, so reassigning intValue
                     ' inside it does not change the count.
                     For i = 0 To intValue - 1
-                        IQADemo.IQADemo.IQA_GetMeasureName(IQASession, (j + 1), (i), strRecord)
-                        intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, (j + 1), (i))
+                        IQADemo.IQADemo.IQA_GetMeasureName(IQASession, j + 1, i, strRecord)
+                        intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, j + 1, i)
                         strFlag = strFlag + strRecord.ToString() + " = " + CStr(intValue) + Chr(13)
-                        IQADemo.IQADemo.IQA_GetMeasureName(IQASession, (j + 2), (i), strRecord)
-                        intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, (j + 2), (i))
+                        IQADemo.IQADemo.IQA_GetMeasureName(IQASession, j + 2, i, strRecord)
+                        intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, j + 2, i)
                         strFlag = strFlag + strRecord.ToString() + " = " + CStr(intValue) + Chr(13)
-                        IQADemo.IQADemo.IQA_GetMeasureName(IQASession, (j + 3), (i), strRecord)
-                        intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, (j + 3), (i))
+                        IQADemo.IQADemo.IQA_GetMeasureName(IQASession, j + 3, i, strRecord)
+                        intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, j + 3, i)
                         strFlag = strFlag + strRecord.ToString() + " = " + CStr(intValue) + Chr(13)
-                        IQADemo.IQADemo.IQA_GetMeasureName(IQASession, (j + 4), (i), strRecord)
-                        intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, (j + 4), (i))
+                        IQADemo.IQADemo.IQA_GetMeasureName(IQASession, j + 4, i, strRecord)
+                        intValue = IQADemo.IQADemo.IQA_GetMeasure(IQASession, j + 4, i)
                         strFlag = strFlag + strRecord.ToString() + " = " + CStr(intValue) + Chr(13)
                     Next i
                     ' Skips the four ids just read. With Next, the loop resumes at j + 5, so 114
