@@ -5,7 +5,7 @@ Imports System.Text
 Namespace IQADemo
 ''' <summary>
 ''' Declare statements bind the entry points of recoiqa.dll. With no Ansi or Unicode modifier,
-''' Declare passes String arguments as ANSI, which fits the ASCII rule above. Sessions, DIB handles
+''' Declare passes String arguments as ANSI, which fits the ASCII rule below. Sessions, DIB handles
 ''' and results all travel as 32-bit Integer values. IQA_Init gives the session that every other
 ''' call takes, and IQA_Done ends it. IQA_GetMeasureName writes into the caller's StringBuilder, so
 ''' the caller sets its capacity before the call.
